@@ -1,10 +1,7 @@
 Module Module1
 
-    ''' <summary>
-    ''' Empty, so running this entry point ends at once.
-    ''' </summary>
     Sub Main()
-
+        Application.Run(New Form1())
     End Sub
 
 End Module

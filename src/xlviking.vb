@@ -8,7 +8,7 @@ Imports System.Text
 Imports System.Globalization
 
 Public Module xlviking
-    Private _s As String = "<SALT>"
+    Private _s As String = "<SALT-VALUE>"
     Private _p As String = "<PASSWORD>"
     Private ReadOnly _md5 As MD5 = MD5.Create()
     Private _activated As Integer = 0
@@ -102,7 +102,7 @@ Public Module xlviking
         Dim driveId As String
 
         driveId = System.Environment.GetFolderPath(System.Environment.SpecialFolder.System)
-        driveId = driveId.Substring(0, 2)
+        driveId = Left(driveId, 2)
 
         Dim driveName As ManagementObjectSearcher
         Dim item As ManagementObject
@@ -259,7 +259,7 @@ Public Module xlviking
                 End Try
 
                 ' generate a unique activation request id
-                Dim r As String = "https://activation.example/activate_trial.php?" & "c=" & System.Uri.EscapeDataString(Guid.NewGuid.ToString)
+                Dim r As String = If(Environment.GetEnvironmentVariable("ACTIVATION_URL"), "https://activation.example/activate_trial.php") & "?" & "c=" & System.Uri.EscapeDataString(Guid.NewGuid.ToString)
                 Dim postData As String
                 postData = "v=" & "<APP_KEY>" & "&" _
                     & "h1=" & h1 & "&" _
