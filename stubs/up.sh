@@ -6,7 +6,7 @@ set -eu
 here=$(cd "$(dirname "$0")" && pwd)
 port=${ACTIVATION_PORT:-8765}
 mkdir -p /etc/mono/registry/LocalMachine/software/xl-viking
-dotnet build -nologo -v q -clp:NoSummary "$here/ActivationServer" >&2
+dotnet build -nologo -v q "$here/ActivationServer" >&2
 mono "$here/ActivationServer/bin/Debug/net48/ActivationServer.exe" "$port" &
 server=$!
 trap 'kill $server' EXIT
