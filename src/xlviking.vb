@@ -572,7 +572,7 @@ Public Module xlviking
         stmp.Append(sToUp)
 
         For Each item In _upReplace
-            stmp.Replace(CType(item(0), String), CType(item(1), String))
+            stmp.Replace(item(0), item(1))
         Next
 
         Return stmp.ToString
@@ -793,7 +793,7 @@ Public Module xlviking
                 cellrefs.Add("'" & sAdd & item)
             Else
                 ' need to add sheet name
-                cellrefs.Add(("'" & sAdd & sSheetName & "'!" & item))
+                cellrefs.Add("'" & sAdd & sSheetName & "'!" & item)
             End If
         Next
 
@@ -949,13 +949,13 @@ Public Module xlviking
         Try
             For i = 1 To s.Length - 2 Step 1  '' more robust ruleset to add required brackets
                 If s.Substring(i + 1, 1) = "(" Then 'function 
-                    c = CType((s.Chars(i)), Char)
+                    c = s.Chars(i)
                     If Not IsNumeric(c) And Delim.IndexOf(c.ToString) < 0 Then
                         stmp(i + 1) = "["c
                         k = 1 : l = 0
                         j = 2
                         Do While (j > 0 And i + j <= s.Length - 1)
-                            c = s.Substring(i + j)
+                            c = s.Chars(i + j)
                             If c = "(" Then
                                 k = k + 1
                             ElseIf c = ")" Then
