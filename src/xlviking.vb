@@ -630,7 +630,7 @@ Public Module xlviking
             Dim sArr() As String
             sArr = Split(stmp, ":")
             If sArr.Length > 1 Then
-                sRef.Append(sArr(i))
+                sRef.Append(sArr(0))
             End If
 
             For i = 0 To sArr.Length - 2
