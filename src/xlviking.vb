@@ -888,10 +888,7 @@ Public Module xlviking
     End Function
 
     Function xlviking_sXlvFormat(s As String) As String
-        'XL-Viking Pro Version
-        Dim stmp As String
-        stmp = "XL-Viking Pro Version"
-        Return stmp
+        Return "XL-Viking Pro Version"
     End Function
 
     Function xlviking_sTransform(s As String, refs As Object(), values As Object(), sci As Object()) As String
